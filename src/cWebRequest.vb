@@ -1166,6 +1166,7 @@ Public Class cWebRequest
             HandleResponseStream(resp, objRet)
         End If
 
+        SetErrorVars(objRet)
         CloseWebRequest()
 
         Return objRet
@@ -1267,6 +1268,7 @@ Public Class cWebRequest
             HandleResponseStream(resp, objRet)
         End If
 
+        SetErrorVars(objRet)
         CloseWebRequest()
 
         Return objRet
@@ -1290,7 +1292,7 @@ Public Class cWebRequest
 
         Me.DoContentType(byteStream, szContentType)
         m_objCancelToken = New CancellationTokenSource
-        Dim objTask As Tasks.Task(Of HttpResponseMessage) = m_objWebRequest.PatchAsync(sURL, byteStream, m_objCancelToken.Token)
+        Dim objTask As Tasks.Task(Of HttpResponseMessage) = m_objWebRequest.SendAsync(New HttpRequestMessage(New HttpMethod("PATCH"), sURL) With {.Content = byteStream}, m_objCancelToken.Token)
         If Not objTask.IsCanceled Then
             Try
                 objTask.Wait()
@@ -1310,6 +1312,7 @@ Public Class cWebRequest
             HandleResponseStream(resp, objRet)
         End If
 
+        SetErrorVars(objRet)
         CloseWebRequest()
 
         Return objRet
@@ -1557,7 +1560,8 @@ Public Class cWebRequest
                     If Not objResp Is Nothing Then
                         objRet.m_eErrorCode = cWebRequestResult.eNumErrorCodes.eNoError
                         objRet.m_szError = String.Empty
-                        stream = objResp.Content.ReadAsStream()
+                        If Not objResp.IsSuccessStatusCode Then objRet.m_eErrorCode = cWebRequestResult.eNumErrorCodes.eError : objRet.m_szError = objResp.ReasonPhrase
+                        stream = objResp.Content.ReadAsStreamAsync().Result
 
                         Try
                             ' ContentLength is Nullable, and .Value throws when the server sends
@@ -1654,7 +1658,7 @@ Public Class cWebRequest
                     End If
                 End If
 
-                Dim objStream As Stream = resp.Content.ReadAsStream()
+                Dim objStream As Stream = resp.Content.ReadAsStreamAsync().Result
                 If Not objStream Is Nothing Then
                     Dim lTotalLen As Long = resp.Content.Headers.ContentLength.Value
 
@@ -1685,7 +1689,7 @@ Public Class cWebRequest
                         End Try
                     End While
 
-                    If Not resp.IsSuccessStatusCode Then
+                    If Not resp.IsSuccessStatusCode AndAlso Not objRet.m_arrBytes Is Nothing Then
                         If bIsUTF8 Then
                             objRet.m_szError = Me.ConvertByteArrayToString_UTF8(objRet.m_arrBytes)
                         Else : objRet.m_szError = Me.ConvertByteArrayToString(objRet.m_arrBytes)
@@ -1837,6 +1841,7 @@ Public Class cWebRequest
             HandleResponseStream(resp, objRet)
         End If
 
+        SetErrorVars(objRet)
         CloseWebRequest()
 
         Return objRet
@@ -1877,6 +1882,7 @@ Public Class cWebRequest
             HandleResponseStream(resp, objRet)
         End If
 
+        SetErrorVars(objRet)
         CloseWebRequest()
 
         Return objRet
@@ -2033,7 +2039,7 @@ Public Class cWebRequest
 
         Me.InitWebRequest(sURL, String.Empty, "text/xml; charset=utf-8", objHeaders, dataBytes, "POST", objRet)
         Dim byteStream As ByteArrayContent = New ByteArrayContent(dataBytes)
-        byteStream.Headers.ContentType = New MediaTypeHeaderValue("text/xml; charset=utf-8")
+        DoContentType(byteStream, "text/xml; charset=utf-8")
         m_objCancelToken = New CancellationTokenSource
 
         Dim objTask As Tasks.Task(Of HttpResponseMessage) = m_objWebRequest.PostAsync(sURL, byteStream, m_objCancelToken.Token)
@@ -2074,7 +2080,7 @@ Public Class cWebRequest
                 ' search is case-sensitive, so lowercase tags are left as they are.
                 Dim szUseMe As String = Mid(objRet.m_szError, pos + 7)
                 pos = szUseMe.IndexOf("</BODY>")
-                objRet.m_szError = Mid(szUseMe, 1, pos - 1)
+                objRet.m_szError = Mid(szUseMe, 1, pos)
             End If
         End If
 
