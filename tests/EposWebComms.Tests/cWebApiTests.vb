@@ -105,9 +105,10 @@ Public Class cWebApiTests
                                                cTestServer.Reply(c, 200, "text/plain", "late")
                                            End Sub)
             Dim objRequest As New cWebRequest(cTestServer.NewFolder, "1.0") With {.MinTimeout = 1, .TimeOutSeconds = 1}
+            Dim dtStart As DateTime = DateTime.Now
             Dim objRet = objRequest.DoGETRequest(objServer.m_szUrl, Nothing, String.Empty, String.Empty)
             Assert.Equal(cWebRequest.cWebRequestResult.eNumErrorCodes.eError, objRet.m_eErrorCode)
-            Assert.True(objRet.m_dSeconds < 3)
+            Assert.True((DateTime.Now - dtStart).TotalSeconds < 3)
         End Using
 
         Dim objNone = New cWebRequest(cTestServer.NewFolder, "1.0").DoGETRequest("http://127.0.0.1:" & cTestServer.FreePort & "/", Nothing, String.Empty, String.Empty)
