@@ -1122,7 +1122,7 @@ Public Class cWebRequest
     ''' </summary>
     Public Function DoPostRequest(sURL As String, objHeaderInfo As cHeaderInfo, szDataToPost As String, szContentType As String, szAccept As String) As cWebRequestResult
         Dim objRet As New cWebRequestResult
-        Dim dataBytes As Byte() = Nothing
+        Dim dataBytes As Byte() = New Byte() {}
         objRet.m_szError = String.Empty
         objRet.m_szData = String.Empty
         objRet.m_objHeaders = objHeaderInfo
@@ -1574,6 +1574,7 @@ Public Class cWebRequest
 
                         Exit For
                     Else
+                        CloseWebRequest()
                         Threading.Thread.Sleep(500)
                     End If
                 End If
@@ -1670,6 +1671,8 @@ Public Class cWebRequest
                         iReadBytes = objStream.Read(bytes, 0, bytes.Length)
                     Catch ex As Exception
                         iReadBytes = 0
+                        objRet.m_eErrorCode = cWebRequestResult.eNumErrorCodes.eError
+                        objRet.m_szError = ex.Message
                     End Try
 
                     Dim lTotalRead As Long
@@ -1684,8 +1687,11 @@ Public Class cWebRequest
                             iReadBytes = objStream.Read(bytes, 0, bytes.Length)
                         Catch ex As Exception
                             iReadBytes = 0
-                            ' A read failure mid-stream discards everything collected so far.
+                            ' A read failure mid-stream discards everything collected so far and
+                            ' is an error.
                             objRet.m_arrBytes = Nothing
+                            objRet.m_eErrorCode = cWebRequestResult.eNumErrorCodes.eError
+                            objRet.m_szError = ex.Message
                         End Try
                     End While
 
@@ -1914,6 +1920,7 @@ Public Class cWebRequest
                 Try
                     ms = New MemoryStream
                     ms.Write(objResults.m_arrBytes, 0, objResults.m_arrBytes.Length)
+                    ms.Position = 0
                 Catch ex As Exception
                     ms = Nothing
                 End Try
@@ -1928,7 +1935,8 @@ Public Class cWebRequest
                     objRet.m_objImage = Nothing
                 End If
 
-                CloseMemoryStream(ms)
+                ' A Bitmap needs its stream open for as long as it lives.
+                If objRet.m_objImage Is Nothing Then CloseMemoryStream(ms)
             Else
                 objRet.m_bError = True
                 objRet.m_szError = "No Data"
@@ -2080,7 +2088,7 @@ Public Class cWebRequest
                 ' search is case-sensitive, so lowercase tags are left as they are.
                 Dim szUseMe As String = Mid(objRet.m_szError, pos + 7)
                 pos = szUseMe.IndexOf("</BODY>")
-                objRet.m_szError = Mid(szUseMe, 1, pos)
+                objRet.m_szError = If(pos > -1, Mid(szUseMe, 1, pos), szUseMe)
             End If
         End If
 
