@@ -1390,31 +1390,31 @@ Public Class cWebRequest
 
             ' Joins company, location and terminal with colons, skipping empty parts and terminals
             ' of 0 or less. Company "AB", no location and terminal 3 give "AB:3".
-            Dim szTopPosDetails_Val As String = String.Empty
+            Dim szPosDetails As String = String.Empty
             If Me.CompanyCode.Length > 0 Then
-                If szTopPosDetails_Val.Length > 0 Then
-                    szTopPosDetails_Val += ":"
+                If szPosDetails.Length > 0 Then
+                    szPosDetails += ":"
                 End If
-                szTopPosDetails_Val += Me.CompanyCode
+                szPosDetails += Me.CompanyCode
             End If
 
             If Me.Location.Length > 0 Then
-                If szTopPosDetails_Val.Length > 0 Then
-                    szTopPosDetails_Val += ":"
+                If szPosDetails.Length > 0 Then
+                    szPosDetails += ":"
                 End If
-                szTopPosDetails_Val += Me.Location
+                szPosDetails += Me.Location
             End If
 
             If Me.Terminal > 0 Then
-                If szTopPosDetails_Val.Length > 0 Then
-                    szTopPosDetails_Val += ":"
+                If szPosDetails.Length > 0 Then
+                    szPosDetails += ":"
                 End If
-                szTopPosDetails_Val &= Me.Terminal
+                szPosDetails &= Me.Terminal
             End If
 
-            If szTopPosDetails_Val.Length > 0 Then
+            If szPosDetails.Length > 0 Then
                 Try
-                    objReq.DefaultRequestHeaders.Add("X-Pos-Details", szTopPosDetails_Val)
+                    objReq.DefaultRequestHeaders.Add("X-Pos-Details", szPosDetails)
                 Catch ex As Exception
                 End Try
             End If
@@ -1969,9 +1969,9 @@ Public Class cWebRequest
         objResults.m_szError = String.Empty
         objResults.m_eErrorCode = cWebRequestResult.eNumErrorCodes.eNoError
 
-        Dim dASCII As Byte() = Encoding.UTF8.GetBytes(postData)
-        Me.InitWebRequest(szURL, String.Empty, "application/x-www-form-urlencoded", Nothing, dASCII, "POST", objResults)
-        Dim byteStream As ByteArrayContent = New ByteArrayContent(dASCII)
+        Dim dataBytes As Byte() = Encoding.UTF8.GetBytes(postData)
+        Me.InitWebRequest(szURL, String.Empty, "application/x-www-form-urlencoded", Nothing, dataBytes, "POST", objResults)
+        Dim byteStream As ByteArrayContent = New ByteArrayContent(dataBytes)
         byteStream.Headers.ContentType = New MediaTypeHeaderValue("application/x-www-form-urlencoded")
         m_objCancelToken = New CancellationTokenSource
 
@@ -2337,21 +2337,21 @@ Public Class cWebRequest
                 ReDim Preserve m_arrDirections(iLen)
             End If
 
-            Dim m_szHTMLInstructions = objDirection.m_szHTMLInstructions
+            Dim szHTMLInstructions = objDirection.m_szHTMLInstructions
 
-            '           m_szHTMLInstructions=<div style="font-size:0.9em">Make a u-turn at Western Promenade</div>
-            m_szHTMLInstructions = m_szHTMLInstructions.Replace("<b>", "")
-            m_szHTMLInstructions = m_szHTMLInstructions.Replace("</b>", "")
-            m_szHTMLInstructions = m_szHTMLInstructions.Replace("</div>", "")
-            m_szHTMLInstructions = m_szHTMLInstructions.Replace("&amp;", "&")
+            '           szHTMLInstructions=<div style="font-size:0.9em">Make a u-turn at Western Promenade</div>
+            szHTMLInstructions = szHTMLInstructions.Replace("<b>", "")
+            szHTMLInstructions = szHTMLInstructions.Replace("</b>", "")
+            szHTMLInstructions = szHTMLInstructions.Replace("</div>", "")
+            szHTMLInstructions = szHTMLInstructions.Replace("&amp;", "&")
 
             'replace <div...> with /3
-            Dim iCheck As Integer = m_szHTMLInstructions.IndexOf("<div")
+            Dim iCheck As Integer = szHTMLInstructions.IndexOf("<div")
 
             If iCheck > -1 Then
                 Dim szFoundStart As String = String.Empty
-                For iCnt As Integer = iCheck To m_szHTMLInstructions.Length - 1
-                    Dim chTemp As Char = m_szHTMLInstructions(iCnt)
+                For iCnt As Integer = iCheck To szHTMLInstructions.Length - 1
+                    Dim chTemp As Char = szHTMLInstructions(iCnt)
                     szFoundStart = szFoundStart & chTemp
                     If chTemp = ">" Then Exit For
                 Next
@@ -2359,11 +2359,11 @@ Public Class cWebRequest
                 If szFoundStart.Length > 0 Then
                     ' Replace removes every occurrence of this exact tag text. A div with
                     ' different attributes stays in the text.
-                    m_szHTMLInstructions = m_szHTMLInstructions.Replace(szFoundStart, Chr(3))
+                    szHTMLInstructions = szHTMLInstructions.Replace(szFoundStart, Chr(3))
                 End If
             End If
 
-            objDirection.m_szInstructions = m_szHTMLInstructions.Split(Chr(3))
+            objDirection.m_szInstructions = szHTMLInstructions.Split(Chr(3))
 
             m_arrDirections(iLen) = objDirection
         End Sub
