@@ -997,7 +997,7 @@ Public Class cWebRequest
                 End If
             End While
 
-            Me.CloseStreamReader(oFS)
+            CloseStreamReader(oFS)
 
             'Send - Keep ALL Headers the same and just resend the failed data
             Select Case objFailedReq.m_szMethodUsed
@@ -1663,8 +1663,7 @@ Public Class cWebRequest
                 If Not objStream Is Nothing Then
                     Dim lTotalLen As Long = resp.Content.Headers.ContentLength.Value
 
-                    ' &H17FF is the upper bound, so the buffer holds 6144 bytes.
-                    Dim bytes(&H17FF) As Byte 'Set up a 6K buffer
+                    Dim bytes(6143) As Byte 'Set up a 6K buffer
                     Dim iReadBytes As Integer = 0
 
                     Try
@@ -2022,7 +2021,7 @@ Public Class cWebRequest
 
         If Not objList Is Nothing Then
             For iCnt As Integer = 0 To objList.Count - 1
-                szRet = DirectCast(objList.Item(iCnt), System.Xml.XmlElement).InnerText
+                szRet = objList.Item(iCnt).InnerText
             Next
         End If
 
